@@ -1,0 +1,802 @@
+using System;
+using System.Diagnostics;
+using System.Threading;
+using System.Security;
+using System.Runtime.CompilerServices;
+using System.Runtime.ConstrainedExecution;
+using System.Runtime.InteropServices;
+
+using Microsoft.VisualC;
+
+internal partial class Module1
+{
+    [FixedAddressValueType]
+    internal static int ag;
+    [FixedAddressValueType]
+    internal static b.Progress.State aj;
+    [FixedAddressValueType]
+    internal static bool al;
+    [FixedAddressValueType]
+    internal static b.Progress.State ao;
+    [FixedAddressValueType]
+    internal static int aq;
+    [FixedAddressValueType]
+    internal static b.Progress.State au;
+    [FixedAddressValueType]
+    internal static b.Progress.State ax;
+    [FixedAddressValueType]
+    internal static uint __exit_list_size_app_domain;
+    [FixedAddressValueType]
+    internal static unsafe delegate*<void>* __onexitbegin_app_domain;
+    [FixedAddressValueType]
+    internal static unsafe delegate*<void>* __onexitend_app_domain;
+    [FixedAddressValueType]
+    internal static unsafe void* br;
+    [FixedAddressValueType]
+    internal static int bs;
+
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe void* _getFiberPtrId();
+
+    [DllImport("msvcr80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void _amsg_exit(int param0);
+
+    [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void __security_init_cookie();
+
+    [DllImport("kernel32.dll", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void Sleep(uint param0);
+
+    [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void fv(string param0, Exception param1);
+
+    [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void fv(string param0);
+
+    [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void fw();
+
+    [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void fx(Exception param0, Exception param1);
+
+    [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void fy(EventHandler param0);
+
+    [DllImport("msvcr80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void _cexit();
+
+    [DllImport("msvcr80.dll", EntryPoint = "?terminate@@YAXXZ", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern void terminate();
+
+    [DllImport("msvcr80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe void* _encode_pointer(void* param0);
+
+    [DllImport("msvcr80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe void* _decode_pointer(void* param0);
+
+    [DllImport("msvcr80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe void* _encoded_null();
+
+    [DllImport("msvcr80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe int __FrameUnwindFilter(_EXCEPTION_POINTERS* param0);
+
+    [DllImport("msvcr80.dll", EntryPoint = "??3@YAXPAX@Z", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe void delete(void* param0);
+
+    [DllImport("msvcr80.dll", EntryPoint = "??2@YAPAXI@Z", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe void* @new(uint param0);
+
+    [DllImport("kernel32.dll", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe uint _lwrite(int param0, sbyte* param1, uint param2);
+
+    [DllImport("kernel32.dll", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe int _lcreat(sbyte* param0, int param1);
+    
+    [DllImport("msvcr80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe void* memset(void* param0, int param1, uint param2);
+
+    [DllImport("msvcr80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe void* memcpy(void* param0, void* param1, uint param2);
+
+    [DllImport("kernel32.dll", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern int _lclose(int param0);
+
+    [DllImport("kernel32.dll", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe uint _lread(int param0, void* param1, uint param2);
+
+    [DllImport("kernel32.dll", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe uint GetFileSize(void* param0, uint* param1);
+
+    [DllImport("kernel32.dll", SetLastError = true, CallingConvention = CallingConvention.StdCall)]
+    [SuppressUnmanagedCodeSecurity]
+    public static extern unsafe int _lopen(sbyte* param0, int param1);
+
+    internal static bool cf()
+    {
+        return __native_dllmain_reason != uint.MaxValue;
+    }
+
+    internal static bool cg()
+    {
+        return __native_dllmain_reason == 1u;
+    }
+
+    internal static bool ch()
+    {
+        return __native_dllmain_reason == 0u;
+    }
+
+    internal static bool ci()
+    {
+        return __native_vcclrit_reason != uint.MaxValue;
+    }
+
+    internal static bool cj()
+    {
+        return __native_dllmain_reason == uint.MaxValue
+            || __native_vcclrit_reason != uint.MaxValue
+            || (__native_dllmain_reason != 1u && __native_dllmain_reason != 0u);
+    }
+
+    unsafe internal static int ck(void* cookie)
+    {
+        GC.KeepAlive(int.MaxValue);
+
+        return 0;
+    }
+
+    internal static bool cn()
+    {
+        return (cl() && !az) || (cm() && !bb && __native_startup_state == __enative_startup_state.__uninitialized);
+    }
+
+    internal static bool co()
+    {
+        return (ba);
+    }
+
+    internal static void cq()
+    {
+        aq = 0;
+    }
+
+    internal static void cr()
+    {
+        ag = 0;
+    }
+
+    internal static void cs()
+    {
+        al = false;
+    }
+
+    internal static void ct()
+    {
+        au = 0;
+    }
+
+    internal static void cu()
+    {
+        ao = 0;
+    }
+
+    internal static void cv()
+    {
+        ax = 0;
+    }
+
+    internal static void cw()
+    {
+        aj = 0;
+    }
+
+    unsafe internal static void cy(b.LanguageSupport* t)
+    {
+        dp((e*)t, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
+        cp();
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static void dc(b.LanguageSupport* t)
+    {
+        dp((e*)t, "The C++ module failed to load during registration for the unload events.\n");
+        fy(dh);
+    }
+
+    internal static void de()
+    {
+        _app_exit_callback();
+    }
+
+    unsafe internal static int df(void* cookie)
+    {
+        _exit_callback();
+        az = false;
+        if (bk)
+        {
+            _cexit();
+            __native_startup_state = __enative_startup_state.__uninitialized;
+            bk = false;
+        }
+        bb = false;
+        return 0;
+    }
+
+    [ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
+    [PrePrepareMethod()]
+    internal static void dh(object source, EventArgs arguments)
+    {
+        if (aq != 0 && Interlocked.Exchange(ref ag, 1) == 0)
+        {
+            System.Boolean currentThreadIsLast = Interlocked.Decrement(ref bc) == 0;
+
+            _app_exit_callback();
+
+            if (currentThreadIsLast)
+                dg();
+        }
+    }
+
+    [DebuggerStepThrough()]
+    [ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
+    unsafe internal static void di(b.LanguageSupport* t, Exception innerException)
+    {
+        try
+        {
+            Boolean currentThreadIsLast;
+            currentThreadIsLast = (Interlocked.Decrement(ref bc) == 0);
+
+            de();
+
+            if (currentThreadIsLast)
+                dg();
+        }
+        catch (Exception e)
+        {
+            fx(innerException, e);
+        }
+    }
+
+    [DebuggerStepThrough()]
+    [ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
+    unsafe internal static void dj(b.LanguageSupport* t)
+    {
+        bool initialized = false;
+
+        RuntimeHelpers.PrepareConstrainedRegions();
+        try
+        {
+            dp((e*)t, "The C++ module failed to load.\n");
+
+            RuntimeHelpers.PrepareConstrainedRegions();
+            try {}
+            finally
+            {
+                Interlocked.Increment(ref bc);
+                initialized = true;
+            }
+
+            dd(t);
+        }
+        catch (Exception ex)
+        {
+            if (initialized)
+                di(t, ex);
+
+            fv(dq((e*)t), ex);
+        }
+    }
+
+    unsafe internal static b.LanguageSupport* dk(b.LanguageSupport* t)
+    {
+        dm((e*)t);
+        return t;
+    }
+
+    unsafe internal static void dl(b.LanguageSupport* t)
+    {
+        dn((e*)t);
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static e* dm(e* t)
+    {
+        IntPtr hHandle = (IntPtr)GCHandle.Alloc(null);
+        *(int*)t = (int)hHandle.ToPointer();
+        return t;
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static void dn(e* t)
+    {
+        IntPtr hHandle = new System.IntPtr(*(int*)t);
+        GCHandle handle = (GCHandle)hHandle;
+        handle.Free();
+        *(int*)t = 0;
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static e* dp(e* t, String s)
+    {
+        IntPtr hHandle = new System.IntPtr(*(int*)t);
+        GCHandle handle = (GCHandle)hHandle;
+
+        handle.Target = s;
+
+        return t;
+    }
+
+    unsafe internal static String dq(e* t)
+    {
+        IntPtr hHandle = new System.IntPtr(*(int*)t);
+        GCHandle handle = (GCHandle)hHandle;
+        return (String)(handle.Target);
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static ValueType ds()
+    {
+        if (br != null)
+        {
+            IntPtr hHnd = new System.IntPtr(br);
+            return (ValueType)(System.Runtime.InteropServices.GCHandle.FromIntPtr(hHnd));
+        }
+        return null;
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static void dt(object value)
+    {
+        br = null;
+        du(value);
+    }
+
+    [DebuggerStepThrough()]
+    internal static bool dx()
+    {
+        return dv() != null;
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static void dy()
+    {
+        if (!dx())
+        {
+            Object lockObject = new Object();
+
+            br = null;
+            du(lockObject);
+            bs = 0;
+        }
+        bs = bs + 1;
+    }
+
+    [DebuggerStepThrough()]
+    internal static void dz()
+    {
+        bs = bs - 1;
+        if (bs == 0)
+        {
+            dw();
+        }
+    }
+
+    [DebuggerStepThrough()]
+    internal static void ea()
+    {
+        Monitor.Enter(dv());
+    }
+
+    [DebuggerStepThrough()]
+    internal static void eb()
+    {
+        Monitor.Exit(dv());
+    }
+
+    [DebuggerStepThrough()]
+    internal static bool ec()
+    {
+        bool r = false;
+        if (dx())
+        {
+            Monitor.Enter(dv());
+            r = true;
+        }
+        return r;
+    }
+
+    [DebuggerStepThrough()]
+    internal static bool ed()
+    {
+        bool r = false;
+        if (dx())
+        {
+            Monitor.Exit(dv());
+            r = true;
+        }
+        return r;
+    }
+
+    [DebuggerStepThrough()]
+    internal static bool ee()
+    {
+        dy();
+        return dx();
+    }
+
+    [DebuggerStepThrough()]
+    internal static void ef()
+    {
+        bs = bs - 1;
+        if (bs == 0)
+        {
+            dw();
+        }
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static Int32 _initatexit_m()
+    {
+        if (ee() == true)
+        {
+            IntPtr p = Marshal.AllocHGlobal(((Int32)(32 * 4)));
+            bp = (delegate*<void>*)_encode_pointer(p.ToPointer());
+
+            bq = bp;
+            bo = 32;
+            return 1;
+        }
+        return 0;
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static Int32 _initatexit_app_domain()
+    {
+        if (ee() == true)
+        {
+            IntPtr p = Marshal.AllocHGlobal(((Int32)(32 * 4)));
+            __onexitbegin_app_domain = (delegate*<void>*)_encode_pointer(p.ToPointer());
+
+            __onexitend_app_domain = __onexitbegin_app_domain;
+            __exit_list_size_app_domain = 32;
+        }
+        return 1;
+    }
+
+    [DebuggerStepThrough()]
+    internal static ModuleHandle eg()
+    {
+        return typeof(b.ThisModule).Module.ModuleHandle;
+    }
+
+    [DebuggerStepThrough()]
+    unsafe internal static delegate*<void*> eh(delegate*<void*> methodToken)
+    {
+        RuntimeMethodHandle methodHandle = eg().ResolveMethodHandle((int)(void*)methodToken);
+        IntPtr functionPointer = methodHandle.GetFunctionPointer();
+        return (delegate*<void*>)functionPointer.ToPointer();
+    }
+
+    unsafe internal static ushort es(CJpeg* t)
+    {
+        ushort result;
+        while (((int*)((nint)t + 20))[0] == 0)
+        {
+            cc = et(t);
+            ((int*)((nint)t + 20))[0] = 8;
+            if (cc == 255)
+            {
+                byte stuffed = et(t);
+            }
+        }
+        ushort bit = (ushort)(cc >> 7);
+        ((int*)((nint)t + 20))[0] = ((int*)((nint)t + 20))[0] - 1;
+        cc = (byte)(cc << 1);
+        result = bit;
+        return result;
+    }
+
+    unsafe internal static ushort ev(CJpeg* t, byte SSSS)
+    {
+        ushort result;
+        byte count = 0;
+        result = 0;
+        while (count != SSSS)
+        {
+            count = (byte)(count + 1);
+            result = (ushort)((int)result << 1);
+            result = (ushort)((int)result + (int)es(t));
+        }
+        ushort value = result;
+        return value;
+    }
+
+    unsafe internal static short ew(CJpeg* t, ushort V, byte T)
+    {
+        ushort threshold = (ushort)(1 << T - 1);
+        if (V < threshold)
+        {
+            threshold = (ushort)(4294967295u << T);
+
+            threshold = (ushort)(threshold + 1);
+
+            V = (ushort)((uint)V + threshold);
+        }
+        short signedValue = (short)V;
+        return signedValue;
+    }
+
+    unsafe internal static void ex(CJpeg* t, Int32 Th)
+    {
+        byte T = eu(t, Th);
+        ((short*)((nint)t + 4536))[0] = ew(t, ev(t, T), T);
+    }
+
+    unsafe internal static void ey(CJpeg* t, Int32 Th)
+    {
+        int k = 1;
+        memset((void*)((nint)t + 4538), 0, 126u);
+        while (true)
+        {
+            byte run;
+            byte symbol = eu(t, Th);
+            byte size = (byte)(symbol % 16);
+            byte high = (byte)(symbol >> 4);
+            run = high;
+            if (size == 0)
+            {
+                if (run != 15)
+                {
+                    break;
+                }
+                k = k + 16;
+                if (k > 63)
+                {
+                    break;
+                }
+            }
+            else
+            {
+                k = k + run;
+                if (k > 63)
+                {
+                    break;
+                }
+                ((short*)((nint)t + 4536))[k] = ew(t, ev(t, size), size);
+                if (k == 63)
+                {
+                    break;
+                }
+                k = k + 1;
+            }
+        }
+    }
+
+    unsafe internal static void ez(CJpeg* t, Int32 N)
+    {
+        ex(t, ((byte*)((nint)t + 4686))[N]);
+        ey(t, ((byte*)((nint)t + 4689))[N] + 16);
+        ((short*)((nint)t + 4536))[0] = (short)(((short*)((nint)t + 4536))[0] + ((short*)((nint)t + 4696))[N]);
+        ((short*)((nint)t + 4696))[N] = ((short*)((nint)t + 4536))[0];
+        short* coef = (short*)((nint)t + 4536);
+        for (int i = 0; i < 64; i++)
+        {
+            coef[0] = (short)(coef[0] * ((byte*)((nint)t + 56 + (((byte*)((nint)t + 4678))[N] * 64 + i)))[0]);
+            coef = (short*)((uint)coef + 2);
+        }
+        fa(t);
+        fb(t);
+        coef = (short*)((nint)t + 4536);
+        for (int i = 0; i < 64; i++)
+        {
+            coef[0] = (short)(coef[0] + 128);
+            if (coef[0] < 0)
+            {
+                coef[0] = 0;
+            }
+            else if (coef[0] > 255)
+            {
+                coef[0] = 255;
+            }
+            coef = (short*)((uint)coef + 2);
+        }
+    }
+
+    unsafe internal static Int32 fe(CJpeg* t)
+    {
+        int result = ((ushort*)((nint)t + 4666))[0];
+        return result;
+    }
+
+    unsafe internal static Int32 ff(CJpeg* t)
+    {
+        int result = ((ushort*)((nint)t + 4664))[0];
+        return result;
+    }
+
+    unsafe internal static void fg(CJpeg* t)
+    {
+        byte* dst;
+        byte* src;
+        byte* copy;
+        int pixelBytes = fe(t) * ff(t) * ((byte*)((nint)t + 4682))[0];
+        int stride = (((int*)((nint)t + 8))[0] * 3 + 3) / 4 * 4;
+        dst = (byte*)((void*)((int*)((nint)t + 44))[0]);
+        copy = (byte*)@new((UInt32)pixelBytes);
+        src = copy;
+        memcpy(src, dst, (uint)pixelBytes);
+        int row = 0;
+        while (row < ff(t))
+        {
+            for (int col = 0; col < fe(t); col++)
+            {
+                float cr;
+                float cb;
+                float green;
+                float red;
+                float blue;
+                float luma = src[0];
+                src = (byte*)((uint)src + 1);
+                if (((byte*)((nint)t + 4682))[0] == 3)
+                {
+                    cb = src[0];
+                    src = (byte*)((uint)src + 1);
+                    cr = src[0];
+                    src = (byte*)((uint)src + 1);
+                    red = (float)(luma + 1.4019999504089355 * (cr - 128.0));
+                    green = (float)((luma - 0.34413999319076538 * (cb - 128.0)) - 0.71413999795913696 * (cr - 128.0));
+                    blue = (float)(luma + 1.7719999551773071 * (cb - 128.0));
+                    if (red > 255.0)
+                    {
+                        red = 255f;
+                    }
+                    if (red < 0.0)
+                    {
+                        red = 0f;
+                    }
+                    if (green > 255.0)
+                    {
+                        green = 255f;
+                    }
+                    if (green < 0.0)
+                    {
+                        green = 0f;
+                    }
+                    if (blue > 255.0)
+                    {
+                        blue = 255f;
+                    }
+                    if (blue < 0.0)
+                    {
+                        blue = 0f;
+                    }
+                    uint value = (uint)blue;
+                    *((sbyte*)dst) = (sbyte)(value & 0xff);
+                    dst = (byte*)((uint)dst + 1);
+                    value = (uint)green;
+                    *((sbyte*)dst) = (sbyte)(value & 0xff);
+                    dst = (byte*)((uint)dst + 1);
+                    value = (uint)red;
+                    *((sbyte*)dst) = (sbyte)(value & 0xff);
+                    dst = (byte*)((uint)dst + 1);
+                }
+                else if (((byte*)((nint)t + 4682))[0] == 1)
+                {
+                    uint gray = (uint)luma;
+                    *((sbyte*)dst) = (sbyte)(gray & 0xff);
+                    dst = (byte*)((uint)dst + 1);
+
+                    gray = (uint)luma;
+                    *((sbyte*)dst) = (sbyte)(gray & 0xff);
+                    dst = (byte*)((uint)dst + 1);
+
+                    gray = (uint)luma;
+                    *((sbyte*)dst) = (sbyte)(gray & 0xff);
+                    dst = (byte*)((uint)dst + 1);
+                }
+            }
+            row++;
+        }
+        delete(copy);
+
+        if (fe(t) != ((int*)((nint)t + 8))[0] || ff(t) != ((int*)((nint)t + 12))[0])
+        {
+            byte* resized = (byte*)@new((UInt32)(stride * ((int*)((nint)t + 12))[0]));
+            row = 0;
+            while (row < ((int*)((nint)t + 12))[0])
+            {
+                memcpy(resized + row * stride, (void*)(((int*)((nint)t + 44))[0] + row * fe(t) * 3), (uint)stride);
+                row++;
+            }
+            delete((void*)((int*)((nint)t + 44))[0]);
+            ((int*)((nint)t + 44))[0] = ((int)(resized));
+            ((ushort*)((nint)t + 4666))[0] = (ushort)(((int*)((nint)t + 8))[0]);
+            ((ushort*)((nint)t + 4664))[0] = (ushort)(((int*)((nint)t + 12))[0]);
+        }
+        byte* line = (byte*)@new((UInt32)stride);
+        for (int j = 0; j < ((int*)((nint)t + 12))[0] / 2; j++)
+        {
+            dst = (byte*)(((int*)((nint)t + 44))[0] + j * stride);
+            memcpy(line, dst, (uint)stride);
+            memcpy(dst, (void*)(((int*)((nint)t + 44))[0] + (((int*)((nint)t + 12))[0] - 1 - j) * stride), (uint)stride);
+            memcpy((void*)(((int*)((nint)t + 44))[0] + (((int*)((nint)t + 12))[0] - 1 - j) * stride), line, (uint)stride);
+        }
+        delete(line);
+    }
+
+    unsafe internal static byte fp(CJpeg* t, short V)
+    {
+        byte result = 0;
+        if (V < 0)
+        {
+            V = (short)-V;
+        }
+        while (V != 0)
+        {
+            V = (short)(V >> 1);
+            result = (byte)(result + 1);
+        }
+        byte bits = result;
+        return bits;
+    }
+
+    unsafe internal static void fq(CJpeg* t, Int32 bWidth, Int32 bHeight, Int32 fmt)
+    {
+        int row = 0;
+        while (row < bHeight)
+        {
+            int col = 0;
+            int chromaCol = 0;
+            while (col < bWidth)
+            {
+                fr(t, ((int*)((nint)t + 24))[0] + (row * bWidth + col) * 2, 0, bWidth);
+                if (fmt != 0)
+                {
+                    fr(t, ((int*)((nint)t + 28))[0] + (row * bWidth + col) * 2, 1, bWidth);
+                    fr(t, ((int*)((nint)t + 32))[0] + (row * bWidth + col) * 2, 1, bWidth);
+                }
+                else if ((col >> 3) % 2 != 0)
+                {
+                    fr(t, ((int*)((nint)t + 28))[0] + (row * (bWidth >> 1) + chromaCol) * 2, 1, bWidth >> 1);
+                    fr(t, ((int*)((nint)t + 32))[0] + (row * (bWidth >> 1) + chromaCol) * 2, 1, bWidth >> 1);
+                    chromaCol += 8;
+                }
+                col += 8;
+            }
+            row += 8;
+        }
+    }
+
+    unsafe internal static void fs(CJpeg* t, ushort Code, Int32 Size)
+    {
+        for (int i = 0; i < Size; i++)
+        {
+            byte B = (byte)((Code >> (Size - 1 - i)) & 1);
+            ft(t, B);
+        }
+    }
+}
