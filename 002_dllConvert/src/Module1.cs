@@ -34,6 +34,16 @@ internal partial class Module1
     internal static unsafe void* br;
     [FixedAddressValueType]
     internal static int bs;
+    [FixedAddressValueType]
+    internal static byte cc;
+    // Row-major position of each coefficient in zigzag order.
+    internal static readonly byte[] zigzag =
+    {
+        0, 1, 8, 16, 9, 2, 3, 10, 17, 24, 32, 25, 18, 11, 4, 5,
+        12, 19, 26, 33, 40, 48, 41, 34, 27, 20, 13, 6, 7, 14, 21, 28,
+        35, 42, 49, 56, 57, 50, 43, 36, 29, 22, 15, 23, 30, 37, 44, 51,
+        58, 59, 52, 45, 38, 31, 39, 46, 53, 60, 61, 54, 47, 55, 62, 63
+    };
 
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
@@ -520,6 +530,32 @@ internal partial class Module1
         return result;
     }
 
+    unsafe internal static byte et(CJpeg* t)
+    {
+        byte value = ((byte*)((void*)((int*)((nint)t + 0))[0]))[((int*)((nint)t + 4))[0]];
+        ((int*)((nint)t + 4))[0] = ((int*)((nint)t + 4))[0] + 1;
+        return value;
+    }
+
+    unsafe internal static byte eu(CJpeg* t, Int32 Th)
+    {
+        byte* table = (byte*)((nint)t + 312 + ((Th >> 4) * 4 + (Th & 3)) * 272);
+        int code = 0;
+        int first = 0;
+        int index = 0;
+        for (int length = 0; length < 16; length++)
+        {
+            code = (code << 1) + es(t);
+            if (code - first < table[length])
+            {
+                return table[16 + index + code - first];
+            }
+            index = index + table[length];
+            first = (first + table[length]) << 1;
+        }
+        return 0;
+    }
+
     unsafe internal static ushort ev(CJpeg* t, byte SSSS)
     {
         ushort result;
@@ -623,6 +659,56 @@ internal partial class Module1
                 coef[0] = 255;
             }
             coef = (short*)((uint)coef + 2);
+        }
+    }
+
+    unsafe internal static void fa(CJpeg* t)
+    {
+        short* block = (short*)((nint)t + 4536);
+        short* natural = stackalloc short[64];
+        for (int k = 0; k < 64; k++)
+        {
+            natural[zigzag[k]] = block[k];
+        }
+        memcpy(block, natural, 128u);
+    }
+
+    unsafe internal static void fb(CJpeg* t)
+    {
+        short* block = (short*)((nint)t + 4536);
+        float* data = stackalloc float[64];
+        for (int i = 0; i < 64; i++)
+        {
+            data[i] = block[i];
+        }
+        dct8x8(data, true);
+        for (int i = 0; i < 64; i++)
+        {
+            block[i] = (short)Math.Round(data[i]);
+        }
+    }
+
+    // Orthonormal 8x8 DCT in place, forward or inverse: rows, then columns.
+    unsafe internal static void dct8x8(float* data, bool inverse)
+    {
+        float* temp = stackalloc float[64];
+        for (int pass = 0; pass < 2; pass++)
+        {
+            for (int i = 0; i < 8; i++)
+            {
+                for (int k = 0; k < 8; k++)
+                {
+                    double sum = 0;
+                    for (int n = 0; n < 8; n++)
+                    {
+                        int u = inverse ? n : k;
+                        int x = inverse ? k : n;
+                        sum += data[i * 8 + n] * (u == 0 ? Math.Sqrt(0.125) : 0.5) * Math.Cos((2 * x + 1) * u * Math.PI / 16);
+                    }
+                    temp[k * 8 + i] = (float)sum;
+                }
+            }
+            memcpy(data, temp, 256u);
         }
     }
 
@@ -791,12 +877,95 @@ internal partial class Module1
         }
     }
 
+    unsafe internal static void fr(CJpeg* t, Int32 block, Int32 comp, Int32 width)
+    {
+        float* data = stackalloc float[64];
+        for (int i = 0; i < 64; i++)
+        {
+            data[i] = ((short*)((void*)block))[(i >> 3) * width + (i & 7)] - 128;
+        }
+        dct8x8(data, false);
+        short* coef = (short*)((nint)t + 4536);
+        for (int k = 0; k < 64; k++)
+        {
+            coef[k] = (short)Math.Round(data[zigzag[k]] / ((byte*)((nint)t + 56 + comp * 64))[k]);
+        }
+        // Predictor: Y 0, Cb 1, Cr 2; the plane that holds the block tells Cb from Cr.
+        int cb = ((int*)((nint)t + 28))[0];
+        int cr = ((int*)((nint)t + 32))[0];
+        int n = comp == 0 ? 0 : (block >= cr && (cr > cb || block < cb) ? 2 : 1);
+        short diff = (short)(coef[0] - ((short*)((nint)t + 4696))[n]);
+        ((short*)((nint)t + 4696))[n] = coef[0];
+        byte size = fp(t, diff);
+        writeHuffman(t, comp, size);
+        fs(t, (ushort)(diff < 0 ? diff - 1 : diff), size);
+        int run = 0;
+        for (int k = 1; k < 64; k++)
+        {
+            if (coef[k] == 0)
+            {
+                run++;
+                continue;
+            }
+            for (; run > 15; run -= 16)
+            {
+                writeHuffman(t, 16 + comp, 0xF0);
+            }
+            size = fp(t, coef[k]);
+            writeHuffman(t, 16 + comp, (byte)(run * 16 + size));
+            fs(t, (ushort)(coef[k] < 0 ? coef[k] - 1 : coef[k]), size);
+            run = 0;
+        }
+        if (run > 0)
+        {
+            writeHuffman(t, 16 + comp, 0x00);
+        }
+    }
+
     unsafe internal static void fs(CJpeg* t, ushort Code, Int32 Size)
     {
         for (int i = 0; i < Size; i++)
         {
             byte B = (byte)((Code >> (Size - 1 - i)) & 1);
             ft(t, B);
+        }
+    }
+
+    unsafe internal static void ft(CJpeg* t, byte B)
+    {
+        cc = (byte)((cc << 1) + B);
+        ((int*)((nint)t + 20))[0] = ((int*)((nint)t + 20))[0] + 1;
+        if (((int*)((nint)t + 20))[0] == 8)
+        {
+            byte* stream = (byte*)((void*)((int*)((nint)t + 0))[0]);
+            stream[((int*)((nint)t + 4))[0]++] = cc;
+            if (cc == 255)
+            {
+                stream[((int*)((nint)t + 4))[0]++] = 0;
+            }
+            ((int*)((nint)t + 20))[0] = 0;
+        }
+    }
+
+    // Writes the code of symbol in Huffman table Th.
+    unsafe internal static void writeHuffman(CJpeg* t, Int32 Th, byte symbol)
+    {
+        byte* table = (byte*)((nint)t + 312 + ((Th >> 4) * 4 + (Th & 3)) * 272);
+        int code = 0;
+        int index = 0;
+        for (int length = 1; length <= 16; length++)
+        {
+            for (int i = 0; i < table[length - 1]; i++)
+            {
+                if (table[16 + index] == symbol)
+                {
+                    fs(t, (ushort)code, length);
+                    return;
+                }
+                index++;
+                code++;
+            }
+            code = code << 1;
         }
     }
 }
