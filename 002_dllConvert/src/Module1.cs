@@ -1,5 +1,6 @@
 using System;
 using System.Diagnostics;
+using System.Linq;
 using System.Threading;
 using System.Security;
 using System.Runtime.CompilerServices;
@@ -44,6 +45,10 @@ internal partial class Module1
         35, 42, 49, 56, 57, 50, 43, 36, 29, 22, 15, 23, 30, 37, 44, 51,
         58, 59, 52, 45, 38, 31, 39, 46, 53, 60, 61, 54, 47, 55, 62, 63
     };
+    // dctBasis[u * 8 + x]: the orthonormal DCT's weight of frequency u at sample x.
+    internal static readonly double[] dctBasis = Enumerable.Range(0, 64)
+        .Select(i => (i >> 3 == 0 ? Math.Sqrt(0.125) : 0.5) * Math.Cos((2 * (i & 7) + 1) * (i >> 3) * Math.PI / 16))
+        .ToArray();
 
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
@@ -701,9 +706,7 @@ internal partial class Module1
                     double sum = 0;
                     for (int n = 0; n < 8; n++)
                     {
-                        int u = inverse ? n : k;
-                        int x = inverse ? k : n;
-                        sum += data[i * 8 + n] * (u == 0 ? Math.Sqrt(0.125) : 0.5) * Math.Cos((2 * x + 1) * u * Math.PI / 16);
+                        sum += data[i * 8 + n] * (inverse ? dctBasis[n * 8 + k] : dctBasis[k * 8 + n]);
                     }
                     temp[k * 8 + i] = (float)sum;
                 }
