@@ -36,7 +36,7 @@ internal partial class Module1
     [FixedAddressValueType]
     internal static int bs;
     [FixedAddressValueType]
-    internal static byte cc;
+    internal static byte bitBuffer;
     // Row-major position of each coefficient in zigzag order.
     internal static readonly byte[] zigzag =
     {
@@ -516,33 +516,33 @@ internal partial class Module1
         return (delegate*<void*>)functionPointer.ToPointer();
     }
 
-    unsafe internal static ushort es(CJpeg* t)
+    unsafe internal static ushort ReadBit(CJpeg* t)
     {
         ushort result;
         while (((int*)((nint)t + 20))[0] == 0)
         {
-            cc = et(t);
+            bitBuffer = ReadByte(t);
             ((int*)((nint)t + 20))[0] = 8;
-            if (cc == 255)
+            if (bitBuffer == 255)
             {
-                byte stuffed = et(t);
+                byte stuffed = ReadByte(t);
             }
         }
-        ushort bit = (ushort)(cc >> 7);
+        ushort bit = (ushort)(bitBuffer >> 7);
         ((int*)((nint)t + 20))[0] = ((int*)((nint)t + 20))[0] - 1;
-        cc = (byte)(cc << 1);
+        bitBuffer = (byte)(bitBuffer << 1);
         result = bit;
         return result;
     }
 
-    unsafe internal static byte et(CJpeg* t)
+    unsafe internal static byte ReadByte(CJpeg* t)
     {
         byte value = ((byte*)((void*)((int*)((nint)t + 0))[0]))[((int*)((nint)t + 4))[0]];
         ((int*)((nint)t + 4))[0] = ((int*)((nint)t + 4))[0] + 1;
         return value;
     }
 
-    unsafe internal static byte eu(CJpeg* t, Int32 Th)
+    unsafe internal static byte DecodeHuffman(CJpeg* t, Int32 Th)
     {
         byte* table = (byte*)((nint)t + 312 + ((Th >> 4) * 4 + (Th & 3)) * 272);
         int code = 0;
@@ -550,7 +550,7 @@ internal partial class Module1
         int index = 0;
         for (int length = 0; length < 16; length++)
         {
-            code = (code << 1) + es(t);
+            code = (code << 1) + ReadBit(t);
             if (code - first < table[length])
             {
                 return table[16 + index + code - first];
@@ -561,7 +561,7 @@ internal partial class Module1
         return 0;
     }
 
-    unsafe internal static ushort ev(CJpeg* t, byte SSSS)
+    unsafe internal static ushort ReadBits(CJpeg* t, byte SSSS)
     {
         ushort result;
         byte count = 0;
@@ -570,13 +570,13 @@ internal partial class Module1
         {
             count = (byte)(count + 1);
             result = (ushort)((int)result << 1);
-            result = (ushort)((int)result + (int)es(t));
+            result = (ushort)((int)result + (int)ReadBit(t));
         }
         ushort value = result;
         return value;
     }
 
-    unsafe internal static short ew(CJpeg* t, ushort V, byte T)
+    unsafe internal static short Extend(CJpeg* t, ushort V, byte T)
     {
         ushort threshold = (ushort)(1 << T - 1);
         if (V < threshold)
@@ -591,20 +591,20 @@ internal partial class Module1
         return signedValue;
     }
 
-    unsafe internal static void ex(CJpeg* t, Int32 Th)
+    unsafe internal static void DecodeDC(CJpeg* t, Int32 Th)
     {
-        byte T = eu(t, Th);
-        ((short*)((nint)t + 4536))[0] = ew(t, ev(t, T), T);
+        byte T = DecodeHuffman(t, Th);
+        ((short*)((nint)t + 4536))[0] = Extend(t, ReadBits(t, T), T);
     }
 
-    unsafe internal static void ey(CJpeg* t, Int32 Th)
+    unsafe internal static void DecodeAC(CJpeg* t, Int32 Th)
     {
         int k = 1;
         memset((void*)((nint)t + 4538), 0, 126u);
         while (true)
         {
             byte run;
-            byte symbol = eu(t, Th);
+            byte symbol = DecodeHuffman(t, Th);
             byte size = (byte)(symbol % 16);
             byte high = (byte)(symbol >> 4);
             run = high;
@@ -627,7 +627,7 @@ internal partial class Module1
                 {
                     break;
                 }
-                ((short*)((nint)t + 4536))[k] = ew(t, ev(t, size), size);
+                ((short*)((nint)t + 4536))[k] = Extend(t, ReadBits(t, size), size);
                 if (k == 63)
                 {
                     break;
@@ -637,10 +637,10 @@ internal partial class Module1
         }
     }
 
-    unsafe internal static void ez(CJpeg* t, Int32 N)
+    unsafe internal static void DecodeBlock(CJpeg* t, Int32 N)
     {
-        ex(t, ((byte*)((nint)t + 4686))[N]);
-        ey(t, ((byte*)((nint)t + 4689))[N] + 16);
+        DecodeDC(t, ((byte*)((nint)t + 4686))[N]);
+        DecodeAC(t, ((byte*)((nint)t + 4689))[N] + 16);
         ((short*)((nint)t + 4536))[0] = (short)(((short*)((nint)t + 4536))[0] + ((short*)((nint)t + 4696))[N]);
         ((short*)((nint)t + 4696))[N] = ((short*)((nint)t + 4536))[0];
         short* coef = (short*)((nint)t + 4536);
@@ -649,8 +649,8 @@ internal partial class Module1
             coef[0] = (short)(coef[0] * ((byte*)((nint)t + 56 + (((byte*)((nint)t + 4678))[N] * 64 + i)))[0]);
             coef = (short*)((uint)coef + 2);
         }
-        fa(t);
-        fb(t);
+        Unzigzag(t);
+        InverseDct(t);
         coef = (short*)((nint)t + 4536);
         for (int i = 0; i < 64; i++)
         {
@@ -667,7 +667,7 @@ internal partial class Module1
         }
     }
 
-    unsafe internal static void fa(CJpeg* t)
+    unsafe internal static void Unzigzag(CJpeg* t)
     {
         short* block = (short*)((nint)t + 4536);
         short* natural = stackalloc short[64];
@@ -678,7 +678,7 @@ internal partial class Module1
         memcpy(block, natural, 128u);
     }
 
-    unsafe internal static void fb(CJpeg* t)
+    unsafe internal static void InverseDct(CJpeg* t)
     {
         short* block = (short*)((nint)t + 4536);
         float* data = stackalloc float[64];
@@ -686,7 +686,7 @@ internal partial class Module1
         {
             data[i] = block[i];
         }
-        dct8x8(data, true);
+        Dct8x8(data, true);
         for (int i = 0; i < 64; i++)
         {
             block[i] = (short)Math.Round(data[i]);
@@ -694,7 +694,7 @@ internal partial class Module1
     }
 
     // Orthonormal 8x8 DCT in place, forward or inverse: rows, then columns.
-    unsafe internal static void dct8x8(float* data, bool inverse)
+    unsafe internal static void Dct8x8(float* data, bool inverse)
     {
         float* temp = stackalloc float[64];
         for (int pass = 0; pass < 2; pass++)
@@ -715,33 +715,33 @@ internal partial class Module1
         }
     }
 
-    unsafe internal static Int32 fe(CJpeg* t)
+    unsafe internal static Int32 GetWidth(CJpeg* t)
     {
         int result = ((ushort*)((nint)t + 4666))[0];
         return result;
     }
 
-    unsafe internal static Int32 ff(CJpeg* t)
+    unsafe internal static Int32 GetHeight(CJpeg* t)
     {
         int result = ((ushort*)((nint)t + 4664))[0];
         return result;
     }
 
-    unsafe internal static void fg(CJpeg* t)
+    unsafe internal static void ConvertToBgr(CJpeg* t)
     {
         byte* dst;
         byte* src;
         byte* copy;
-        int pixelBytes = fe(t) * ff(t) * ((byte*)((nint)t + 4682))[0];
+        int pixelBytes = GetWidth(t) * GetHeight(t) * ((byte*)((nint)t + 4682))[0];
         int stride = (((int*)((nint)t + 8))[0] * 3 + 3) / 4 * 4;
         dst = (byte*)((void*)((int*)((nint)t + 44))[0]);
         copy = (byte*)@new((UInt32)pixelBytes);
         src = copy;
         memcpy(src, dst, (uint)pixelBytes);
         int row = 0;
-        while (row < ff(t))
+        while (row < GetHeight(t))
         {
-            for (int col = 0; col < fe(t); col++)
+            for (int col = 0; col < GetWidth(t); col++)
             {
                 float cr;
                 float cb;
@@ -812,13 +812,13 @@ internal partial class Module1
         }
         delete(copy);
 
-        if (fe(t) != ((int*)((nint)t + 8))[0] || ff(t) != ((int*)((nint)t + 12))[0])
+        if (GetWidth(t) != ((int*)((nint)t + 8))[0] || GetHeight(t) != ((int*)((nint)t + 12))[0])
         {
             byte* resized = (byte*)@new((UInt32)(stride * ((int*)((nint)t + 12))[0]));
             row = 0;
             while (row < ((int*)((nint)t + 12))[0])
             {
-                memcpy(resized + row * stride, (void*)(((int*)((nint)t + 44))[0] + row * fe(t) * 3), (uint)stride);
+                memcpy(resized + row * stride, (void*)(((int*)((nint)t + 44))[0] + row * GetWidth(t) * 3), (uint)stride);
                 row++;
             }
             delete((void*)((int*)((nint)t + 44))[0]);
@@ -837,7 +837,7 @@ internal partial class Module1
         delete(line);
     }
 
-    unsafe internal static byte fp(CJpeg* t, short V)
+    unsafe internal static byte BitLength(CJpeg* t, short V)
     {
         byte result = 0;
         if (V < 0)
@@ -853,7 +853,7 @@ internal partial class Module1
         return bits;
     }
 
-    unsafe internal static void fq(CJpeg* t, Int32 bWidth, Int32 bHeight, Int32 fmt)
+    unsafe internal static void EncodeImage(CJpeg* t, Int32 bWidth, Int32 bHeight, Int32 fmt)
     {
         int row = 0;
         while (row < bHeight)
@@ -862,16 +862,16 @@ internal partial class Module1
             int chromaCol = 0;
             while (col < bWidth)
             {
-                fr(t, ((int*)((nint)t + 24))[0] + (row * bWidth + col) * 2, 0, bWidth);
+                EncodeBlock(t, ((int*)((nint)t + 24))[0] + (row * bWidth + col) * 2, 0, bWidth);
                 if (fmt != 0)
                 {
-                    fr(t, ((int*)((nint)t + 28))[0] + (row * bWidth + col) * 2, 1, bWidth);
-                    fr(t, ((int*)((nint)t + 32))[0] + (row * bWidth + col) * 2, 1, bWidth);
+                    EncodeBlock(t, ((int*)((nint)t + 28))[0] + (row * bWidth + col) * 2, 1, bWidth);
+                    EncodeBlock(t, ((int*)((nint)t + 32))[0] + (row * bWidth + col) * 2, 1, bWidth);
                 }
                 else if ((col >> 3) % 2 != 0)
                 {
-                    fr(t, ((int*)((nint)t + 28))[0] + (row * (bWidth >> 1) + chromaCol) * 2, 1, bWidth >> 1);
-                    fr(t, ((int*)((nint)t + 32))[0] + (row * (bWidth >> 1) + chromaCol) * 2, 1, bWidth >> 1);
+                    EncodeBlock(t, ((int*)((nint)t + 28))[0] + (row * (bWidth >> 1) + chromaCol) * 2, 1, bWidth >> 1);
+                    EncodeBlock(t, ((int*)((nint)t + 32))[0] + (row * (bWidth >> 1) + chromaCol) * 2, 1, bWidth >> 1);
                     chromaCol += 8;
                 }
                 col += 8;
@@ -880,14 +880,14 @@ internal partial class Module1
         }
     }
 
-    unsafe internal static void fr(CJpeg* t, Int32 block, Int32 comp, Int32 width)
+    unsafe internal static void EncodeBlock(CJpeg* t, Int32 block, Int32 comp, Int32 width)
     {
         float* data = stackalloc float[64];
         for (int i = 0; i < 64; i++)
         {
             data[i] = ((short*)((void*)block))[(i >> 3) * width + (i & 7)] - 128;
         }
-        dct8x8(data, false);
+        Dct8x8(data, false);
         short* coef = (short*)((nint)t + 4536);
         for (int k = 0; k < 64; k++)
         {
@@ -899,9 +899,9 @@ internal partial class Module1
         int n = comp == 0 ? 0 : (block >= cr && (cr > cb || block < cb) ? 2 : 1);
         short diff = (short)(coef[0] - ((short*)((nint)t + 4696))[n]);
         ((short*)((nint)t + 4696))[n] = coef[0];
-        byte size = fp(t, diff);
-        writeHuffman(t, comp, size);
-        fs(t, (ushort)(diff < 0 ? diff - 1 : diff), size);
+        byte size = BitLength(t, diff);
+        WriteHuffman(t, comp, size);
+        WriteBits(t, (ushort)(diff < 0 ? diff - 1 : diff), size);
         int run = 0;
         for (int k = 1; k < 64; k++)
         {
@@ -912,37 +912,37 @@ internal partial class Module1
             }
             for (; run > 15; run -= 16)
             {
-                writeHuffman(t, 16 + comp, 0xF0);
+                WriteHuffman(t, 16 + comp, 0xF0);
             }
-            size = fp(t, coef[k]);
-            writeHuffman(t, 16 + comp, (byte)(run * 16 + size));
-            fs(t, (ushort)(coef[k] < 0 ? coef[k] - 1 : coef[k]), size);
+            size = BitLength(t, coef[k]);
+            WriteHuffman(t, 16 + comp, (byte)(run * 16 + size));
+            WriteBits(t, (ushort)(coef[k] < 0 ? coef[k] - 1 : coef[k]), size);
             run = 0;
         }
         if (run > 0)
         {
-            writeHuffman(t, 16 + comp, 0x00);
+            WriteHuffman(t, 16 + comp, 0x00);
         }
     }
 
-    unsafe internal static void fs(CJpeg* t, ushort Code, Int32 Size)
+    unsafe internal static void WriteBits(CJpeg* t, ushort Code, Int32 Size)
     {
         for (int i = 0; i < Size; i++)
         {
             byte B = (byte)((Code >> (Size - 1 - i)) & 1);
-            ft(t, B);
+            WriteBit(t, B);
         }
     }
 
-    unsafe internal static void ft(CJpeg* t, byte B)
+    unsafe internal static void WriteBit(CJpeg* t, byte B)
     {
-        cc = (byte)((cc << 1) + B);
+        bitBuffer = (byte)((bitBuffer << 1) + B);
         ((int*)((nint)t + 20))[0] = ((int*)((nint)t + 20))[0] + 1;
         if (((int*)((nint)t + 20))[0] == 8)
         {
             byte* stream = (byte*)((void*)((int*)((nint)t + 0))[0]);
-            stream[((int*)((nint)t + 4))[0]++] = cc;
-            if (cc == 255)
+            stream[((int*)((nint)t + 4))[0]++] = bitBuffer;
+            if (bitBuffer == 255)
             {
                 stream[((int*)((nint)t + 4))[0]++] = 0;
             }
@@ -951,7 +951,7 @@ internal partial class Module1
     }
 
     // Writes the code of symbol in Huffman table Th.
-    unsafe internal static void writeHuffman(CJpeg* t, Int32 Th, byte symbol)
+    unsafe internal static void WriteHuffman(CJpeg* t, Int32 Th, byte symbol)
     {
         byte* table = (byte*)((nint)t + 312 + ((Th >> 4) * 4 + (Th & 3)) * 272);
         int code = 0;
@@ -962,7 +962,7 @@ internal partial class Module1
             {
                 if (table[16 + index] == symbol)
                 {
-                    fs(t, (ushort)code, length);
+                    WriteBits(t, (ushort)code, length);
                     return;
                 }
                 index++;

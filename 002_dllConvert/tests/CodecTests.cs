@@ -1,7 +1,7 @@
 using System;
 using Xunit;
 
-// The codec keeps static state (Module1.cc), so its tests share one class and run in turn.
+// The codec keeps static state (Module1.bitBuffer), so its tests share one class and run in turn.
 public unsafe class CodecTests
 {
     // A zeroed CJpeg from the module's own operator new, as the loader would get it.
@@ -46,11 +46,11 @@ public unsafe class CodecTests
         SetHuffman(t, 16, new byte[] { 1, 1 }, new byte[] { 0x00, 0x09 });  // AC: "0" = EOB, "10" = run 0 size 9
 
         // DC +16 and EOB: a flat block of 16 * 8 / 8 + 128.
-        Module1.ez(t, 0);
+        Module1.DecodeBlock(t, 0);
         for (int i = 0; i < 64; i++) Assert.Equal(144, Block(t, i));
 
         // DC -24 (so 16 - 24 = -8 with prediction), AC 511 * 3 at zigzag 1 (row 0, column 1).
-        Module1.ez(t, 0);
+        Module1.DecodeBlock(t, 0);
         for (int y = 0; y < 8; y++)
             for (int x = 0; x < 8; x++)
             {
@@ -79,10 +79,10 @@ public unsafe class CodecTests
         pixels[0] = 200;
         pixels[2] = 255; // Cr: red clamped to 255
 
-        Module1.fg(t);
+        Module1.ConvertToBgr(t);
 
-        Assert.Equal(10, Module1.fe(t));
-        Assert.Equal(6, Module1.ff(t));
+        Assert.Equal(10, Module1.GetWidth(t));
+        Assert.Equal(6, Module1.GetHeight(t));
         byte* bgr = (byte*)*Field(t, 44);
         for (int row = 0; row < 6; row++)
             for (int col = 0; col < 10; col++)
@@ -104,7 +104,7 @@ public unsafe class CodecTests
         var pixels = NewBuffer(8 * 2 * 3, t, 44);
         for (int i = 0; i < 16; i++) pixels[i] = (byte)(10 * i);
 
-        Module1.fg(t);
+        Module1.ConvertToBgr(t);
 
         byte* bgr = (byte*)*Field(t, 44);
         for (int i = 0; i < 16; i++)
@@ -143,18 +143,18 @@ public unsafe class CodecTests
             SetHuffman(t, 16 + comp, new byte[] { 0, 0, 0, 0, 0, 0, 0, 255, 1 }, acSymbols);
         }
 
-        Module1.fq(t, 16, 8, 0);
-        while (*Field(t, 20) != 0) Module1.ft(t, 1);
+        Module1.EncodeImage(t, 16, 8, 0);
+        while (*Field(t, 20) != 0) Module1.WriteBit(t, 1);
 
         *Field(t, 4) = 0;
         *(long*)((byte*)t + 4696) = 0;
         byte* bytes = (byte*)t;
         for (int n = 1; n < 3; n++) bytes[4678 + n] = bytes[4686 + n] = bytes[4689 + n] = 1; // Cb, Cr: tables 1
-        for (int b = 0; b < 4; b++) // Y, Y, Cb, Cr as fq wrote them
+        for (int b = 0; b < 4; b++) // Y, Y, Cb, Cr as EncodeImage wrote them
         {
             short* plane = b < 2 ? y + 8 * b : b == 2 ? cb : cr;
             int width = b < 2 ? 16 : 8;
-            Module1.ez(t, Math.Max(0, b - 1));
+            Module1.DecodeBlock(t, Math.Max(0, b - 1));
             for (int i = 0; i < 64; i++)
                 Assert.InRange(Block(t, i) - plane[i / 8 * width + i % 8], -2, 2);
         }
