@@ -6,7 +6,7 @@ using System;
 using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 
-namespace b
+namespace CrtImplementationDetails
 {
     [StructLayout(LayoutKind.Sequential, Size = 4)]
     [NativeCppClass]
@@ -26,10 +26,10 @@ namespace b
     }
 }
 
-// gcroot<String^>: one 32-bit GCHandle, as dm-dq use it.
+// gcroot<String^>: one 32-bit GCHandle, as the Root methods use it.
 [StructLayout(LayoutKind.Sequential, Size = 4)]
 [NativeCppClass]
-internal struct e
+internal struct gcroot
 {
 }
 
@@ -56,73 +56,73 @@ internal partial class Module1
     [FixedAddressValueType]
     internal static __enative_startup_state __native_startup_state;
     [FixedAddressValueType]
-    internal static bool az;
+    internal static bool initializedPerProcess;
     [FixedAddressValueType]
     internal static bool ba;
     [FixedAddressValueType]
-    internal static bool bb;
+    internal static bool initializedNative;
     [FixedAddressValueType]
-    internal static bool bk;
+    internal static bool ownsNativeStartup;
     [FixedAddressValueType]
-    internal static int bc;
+    internal static int domainCount;
     [FixedAddressValueType]
-    internal static unsafe delegate*<void>* bp;
+    internal static unsafe delegate*<void>* __onexitbegin_m;
     [FixedAddressValueType]
-    internal static unsafe delegate*<void>* bq;
+    internal static unsafe delegate*<void>* __onexitend_m;
     [FixedAddressValueType]
-    internal static uint bo;
+    internal static uint __exit_list_size_m;
 
     // The module has vtables and native globals to initialize.
-    internal static bool cl()
+    internal static bool HasPerProcess()
     {
         return true;
     }
 
-    internal static bool cm()
+    internal static bool HasNative()
     {
         return true;
     }
 
     // Initializes the default appdomain: nothing to set up here.
-    internal static void cp()
+    internal static void InitializeDefaultDomain()
     {
     }
 
-    // Initializes the module for this appdomain; df undoes it.
-    unsafe internal static void dd(b.LanguageSupport* t)
+    // Initializes the module for this appdomain; _UninitializeDefaultDomain undoes it.
+    unsafe internal static void InitializeModule(CrtImplementationDetails.LanguageSupport* t)
     {
         if (__native_startup_state == __enative_startup_state.__uninitialized)
         {
             __native_startup_state = __enative_startup_state.__initialized;
-            bk = true;
+            ownsNativeStartup = true;
         }
-        az = true;
-        bb = true;
+        initializedPerProcess = true;
+        initializedNative = true;
     }
 
     // The last thread is leaving: the process-wide exit.
-    unsafe internal static void dg()
+    unsafe internal static void UninitializeDefaultDomain()
     {
-        df(null);
+        _UninitializeDefaultDomain(null);
     }
 
-    // The lock object, kept through the GCHandle in br.
-    unsafe internal static void du(object value)
+    // The lock object, kept through the GCHandle in lockHandle.
+    unsafe internal static void ConstructLock(object value)
     {
-        br = GCHandle.ToIntPtr(GCHandle.Alloc(value)).ToPointer();
+        lockHandle = GCHandle.ToIntPtr(GCHandle.Alloc(value)).ToPointer();
     }
 
-    unsafe internal static object dv()
+    unsafe internal static object GetLock()
     {
-        return br == null ? null : GCHandle.FromIntPtr(new IntPtr(br)).Target;
+        return lockHandle == null ? null : GCHandle.FromIntPtr(new IntPtr(lockHandle)).Target;
     }
 
-    unsafe internal static void dw()
+    unsafe internal static void DestroyLock()
     {
-        if (br != null)
+        if (lockHandle != null)
         {
-            GCHandle.FromIntPtr(new IntPtr(br)).Free();
-            br = null;
+            GCHandle.FromIntPtr(new IntPtr(lockHandle)).Free();
+            lockHandle = null;
         }
     }
 
@@ -133,7 +133,7 @@ internal partial class Module1
 
     unsafe internal static void _exit_callback()
     {
-        RunExitList(ref bp, ref bq);
+        RunExitList(ref __onexitbegin_m, ref __onexitend_m);
     }
 
     // Calls the registered exit functions, last first, then frees the list.

@@ -12,19 +12,19 @@ using Microsoft.VisualC;
 internal partial class Module1
 {
     [FixedAddressValueType]
-    internal static int ag;
+    internal static int uninitialized;
     [FixedAddressValueType]
-    internal static b.Progress.State aj;
+    internal static CrtImplementationDetails.Progress.State aj;
     [FixedAddressValueType]
     internal static bool al;
     [FixedAddressValueType]
-    internal static b.Progress.State ao;
+    internal static CrtImplementationDetails.Progress.State ao;
     [FixedAddressValueType]
-    internal static int aq;
+    internal static int initialized;
     [FixedAddressValueType]
-    internal static b.Progress.State au;
+    internal static CrtImplementationDetails.Progress.State au;
     [FixedAddressValueType]
-    internal static b.Progress.State ax;
+    internal static CrtImplementationDetails.Progress.State ax;
     [FixedAddressValueType]
     internal static uint __exit_list_size_app_domain;
     [FixedAddressValueType]
@@ -32,9 +32,9 @@ internal partial class Module1
     [FixedAddressValueType]
     internal static unsafe delegate*<void>* __onexitend_app_domain;
     [FixedAddressValueType]
-    internal static unsafe void* br;
+    internal static unsafe void* lockHandle;
     [FixedAddressValueType]
-    internal static int bs;
+    internal static int lockRefCount;
     [FixedAddressValueType]
     internal static byte bitBuffer;
     // Row-major position of each coefficient in zigzag order.
@@ -66,25 +66,25 @@ internal partial class Module1
     [SuppressUnmanagedCodeSecurity]
     public static extern void Sleep(uint param0);
 
-    [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [DllImport("mscoree.dll", EntryPoint = "fv", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void fv(string param0, Exception param1);
+    public static extern void ThrowModuleLoadException(string param0, Exception param1);
 
-    [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [DllImport("mscoree.dll", EntryPoint = "fv", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void fv(string param0);
+    public static extern void ThrowModuleLoadException(string param0);
 
     [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
     [SuppressUnmanagedCodeSecurity]
     public static extern void fw();
 
-    [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [DllImport("mscoree.dll", EntryPoint = "fx", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void fx(Exception param0, Exception param1);
+    public static extern void ThrowNestedModuleLoadException(Exception param0, Exception param1);
 
-    [DllImport("mscoree.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
+    [DllImport("mscoree.dll", EntryPoint = "fy", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void fy(EventHandler param0);
+    public static extern void RegisterModuleUninitializer(EventHandler param0);
 
     [DllImport("msvcr80.dll", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
     [SuppressUnmanagedCodeSecurity]
@@ -150,43 +150,43 @@ internal partial class Module1
     [SuppressUnmanagedCodeSecurity]
     public static extern unsafe int _lopen(sbyte* param0, int param1);
 
-    internal static bool cf()
+    internal static bool IsInDllMain()
     {
         return __native_dllmain_reason != uint.MaxValue;
     }
 
-    internal static bool cg()
+    internal static bool IsInProcessAttach()
     {
         return __native_dllmain_reason == 1u;
     }
 
-    internal static bool ch()
+    internal static bool IsInProcessDetach()
     {
         return __native_dllmain_reason == 0u;
     }
 
-    internal static bool ci()
+    internal static bool IsInVcclrit()
     {
         return __native_vcclrit_reason != uint.MaxValue;
     }
 
-    internal static bool cj()
+    internal static bool IsSafeForManagedCode()
     {
         return __native_dllmain_reason == uint.MaxValue
             || __native_vcclrit_reason != uint.MaxValue
             || (__native_dllmain_reason != 1u && __native_dllmain_reason != 0u);
     }
 
-    unsafe internal static int ck(void* cookie)
+    unsafe internal static int DoNothing(void* cookie)
     {
         GC.KeepAlive(int.MaxValue);
 
         return 0;
     }
 
-    internal static bool cn()
+    internal static bool NeedsInitialization()
     {
-        return (cl() && !az) || (cm() && !bb && __native_startup_state == __enative_startup_state.__uninitialized);
+        return (HasPerProcess() && !initializedPerProcess) || (HasNative() && !initializedNative && __native_startup_state == __enative_startup_state.__uninitialized);
     }
 
     internal static bool co()
@@ -194,14 +194,14 @@ internal partial class Module1
         return (ba);
     }
 
-    internal static void cq()
+    internal static void ResetInitialized()
     {
-        aq = 0;
+        initialized = 0;
     }
 
-    internal static void cr()
+    internal static void ResetUninitialized()
     {
-        ag = 0;
+        uninitialized = 0;
     }
 
     internal static void cs()
@@ -229,116 +229,116 @@ internal partial class Module1
         aj = 0;
     }
 
-    unsafe internal static void cy(b.LanguageSupport* t)
+    unsafe internal static void InitializeDefaultAppDomain(CrtImplementationDetails.LanguageSupport* t)
     {
-        dp((e*)t, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
-        cp();
+        SetRoot((gcroot*)t, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
+        InitializeDefaultDomain();
     }
 
     [DebuggerStepThrough()]
-    unsafe internal static void dc(b.LanguageSupport* t)
+    unsafe internal static void InitializeUninitializer(CrtImplementationDetails.LanguageSupport* t)
     {
-        dp((e*)t, "The C++ module failed to load during registration for the unload events.\n");
-        fy(dh);
+        SetRoot((gcroot*)t, "The C++ module failed to load during registration for the unload events.\n");
+        RegisterModuleUninitializer(DomainUnload);
     }
 
-    internal static void de()
+    internal static void UninitializeAppDomain()
     {
         _app_exit_callback();
     }
 
-    unsafe internal static int df(void* cookie)
+    unsafe internal static int _UninitializeDefaultDomain(void* cookie)
     {
         _exit_callback();
-        az = false;
-        if (bk)
+        initializedPerProcess = false;
+        if (ownsNativeStartup)
         {
             _cexit();
             __native_startup_state = __enative_startup_state.__uninitialized;
-            bk = false;
+            ownsNativeStartup = false;
         }
-        bb = false;
+        initializedNative = false;
         return 0;
     }
 
     [ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
     [PrePrepareMethod()]
-    internal static void dh(object source, EventArgs arguments)
+    internal static void DomainUnload(object source, EventArgs arguments)
     {
-        if (aq != 0 && Interlocked.Exchange(ref ag, 1) == 0)
+        if (initialized != 0 && Interlocked.Exchange(ref uninitialized, 1) == 0)
         {
-            System.Boolean currentThreadIsLast = Interlocked.Decrement(ref bc) == 0;
+            System.Boolean currentThreadIsLast = Interlocked.Decrement(ref domainCount) == 0;
 
             _app_exit_callback();
 
             if (currentThreadIsLast)
-                dg();
+                UninitializeDefaultDomain();
         }
     }
 
     [DebuggerStepThrough()]
     [ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
-    unsafe internal static void di(b.LanguageSupport* t, Exception innerException)
+    unsafe internal static void Cleanup(CrtImplementationDetails.LanguageSupport* t, Exception innerException)
     {
         try
         {
             Boolean currentThreadIsLast;
-            currentThreadIsLast = (Interlocked.Decrement(ref bc) == 0);
+            currentThreadIsLast = (Interlocked.Decrement(ref domainCount) == 0);
 
-            de();
+            UninitializeAppDomain();
 
             if (currentThreadIsLast)
-                dg();
+                UninitializeDefaultDomain();
         }
         catch (Exception e)
         {
-            fx(innerException, e);
+            ThrowNestedModuleLoadException(innerException, e);
         }
     }
 
     [DebuggerStepThrough()]
     [ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
-    unsafe internal static void dj(b.LanguageSupport* t)
+    unsafe internal static void Initialize(CrtImplementationDetails.LanguageSupport* t)
     {
         bool initialized = false;
 
         RuntimeHelpers.PrepareConstrainedRegions();
         try
         {
-            dp((e*)t, "The C++ module failed to load.\n");
+            SetRoot((gcroot*)t, "The C++ module failed to load.\n");
 
             RuntimeHelpers.PrepareConstrainedRegions();
             try {}
             finally
             {
-                Interlocked.Increment(ref bc);
+                Interlocked.Increment(ref domainCount);
                 initialized = true;
             }
 
-            dd(t);
+            InitializeModule(t);
         }
         catch (Exception ex)
         {
             if (initialized)
-                di(t, ex);
+                Cleanup(t, ex);
 
-            fv(dq((e*)t), ex);
+            ThrowModuleLoadException(GetRoot((gcroot*)t), ex);
         }
     }
 
-    unsafe internal static b.LanguageSupport* dk(b.LanguageSupport* t)
+    unsafe internal static CrtImplementationDetails.LanguageSupport* ConstructLanguageSupport(CrtImplementationDetails.LanguageSupport* t)
     {
-        dm((e*)t);
+        ConstructRoot((gcroot*)t);
         return t;
     }
 
-    unsafe internal static void dl(b.LanguageSupport* t)
+    unsafe internal static void DestroyLanguageSupport(CrtImplementationDetails.LanguageSupport* t)
     {
-        dn((e*)t);
+        DestroyRoot((gcroot*)t);
     }
 
     [DebuggerStepThrough()]
-    unsafe internal static e* dm(e* t)
+    unsafe internal static gcroot* ConstructRoot(gcroot* t)
     {
         IntPtr hHandle = (IntPtr)GCHandle.Alloc(null);
         *(int*)t = (int)hHandle.ToPointer();
@@ -346,7 +346,7 @@ internal partial class Module1
     }
 
     [DebuggerStepThrough()]
-    unsafe internal static void dn(e* t)
+    unsafe internal static void DestroyRoot(gcroot* t)
     {
         IntPtr hHandle = new System.IntPtr(*(int*)t);
         GCHandle handle = (GCHandle)hHandle;
@@ -355,7 +355,7 @@ internal partial class Module1
     }
 
     [DebuggerStepThrough()]
-    unsafe internal static e* dp(e* t, String s)
+    unsafe internal static gcroot* SetRoot(gcroot* t, String s)
     {
         IntPtr hHandle = new System.IntPtr(*(int*)t);
         GCHandle handle = (GCHandle)hHandle;
@@ -365,7 +365,7 @@ internal partial class Module1
         return t;
     }
 
-    unsafe internal static String dq(e* t)
+    unsafe internal static String GetRoot(gcroot* t)
     {
         IntPtr hHandle = new System.IntPtr(*(int*)t);
         GCHandle handle = (GCHandle)hHandle;
@@ -373,116 +373,116 @@ internal partial class Module1
     }
 
     [DebuggerStepThrough()]
-    unsafe internal static ValueType ds()
+    unsafe internal static ValueType GetLockHandle()
     {
-        if (br != null)
+        if (lockHandle != null)
         {
-            IntPtr hHnd = new System.IntPtr(br);
+            IntPtr hHnd = new System.IntPtr(lockHandle);
             return (ValueType)(System.Runtime.InteropServices.GCHandle.FromIntPtr(hHnd));
         }
         return null;
     }
 
     [DebuggerStepThrough()]
-    unsafe internal static void dt(object value)
+    unsafe internal static void SetLock(object value)
     {
-        br = null;
-        du(value);
+        lockHandle = null;
+        ConstructLock(value);
     }
 
     [DebuggerStepThrough()]
-    internal static bool dx()
+    internal static bool IsLockInitialized()
     {
-        return dv() != null;
+        return GetLock() != null;
     }
 
     [DebuggerStepThrough()]
-    unsafe internal static void dy()
+    unsafe internal static void AddLockRef()
     {
-        if (!dx())
+        if (!IsLockInitialized())
         {
             Object lockObject = new Object();
 
-            br = null;
-            du(lockObject);
-            bs = 0;
+            lockHandle = null;
+            ConstructLock(lockObject);
+            lockRefCount = 0;
         }
-        bs = bs + 1;
+        lockRefCount = lockRefCount + 1;
     }
 
     [DebuggerStepThrough()]
-    internal static void dz()
+    internal static void RemoveLockRef()
     {
-        bs = bs - 1;
-        if (bs == 0)
+        lockRefCount = lockRefCount - 1;
+        if (lockRefCount == 0)
         {
-            dw();
+            DestroyLock();
         }
     }
 
     [DebuggerStepThrough()]
-    internal static void ea()
+    internal static void EnterLock()
     {
-        Monitor.Enter(dv());
+        Monitor.Enter(GetLock());
     }
 
     [DebuggerStepThrough()]
-    internal static void eb()
+    internal static void ExitLock()
     {
-        Monitor.Exit(dv());
+        Monitor.Exit(GetLock());
     }
 
     [DebuggerStepThrough()]
-    internal static bool ec()
+    internal static bool __global_lock()
     {
         bool r = false;
-        if (dx())
+        if (IsLockInitialized())
         {
-            Monitor.Enter(dv());
+            Monitor.Enter(GetLock());
             r = true;
         }
         return r;
     }
 
     [DebuggerStepThrough()]
-    internal static bool ed()
+    internal static bool __global_unlock()
     {
         bool r = false;
-        if (dx())
+        if (IsLockInitialized())
         {
-            Monitor.Exit(dv());
+            Monitor.Exit(GetLock());
             r = true;
         }
         return r;
     }
 
     [DebuggerStepThrough()]
-    internal static bool ee()
+    internal static bool __alloc_global_lock()
     {
-        dy();
-        return dx();
+        AddLockRef();
+        return IsLockInitialized();
     }
 
     [DebuggerStepThrough()]
-    internal static void ef()
+    internal static void __dealloc_global_lock()
     {
-        bs = bs - 1;
-        if (bs == 0)
+        lockRefCount = lockRefCount - 1;
+        if (lockRefCount == 0)
         {
-            dw();
+            DestroyLock();
         }
     }
 
     [DebuggerStepThrough()]
     unsafe internal static Int32 _initatexit_m()
     {
-        if (ee() == true)
+        if (__alloc_global_lock() == true)
         {
             IntPtr p = Marshal.AllocHGlobal(((Int32)(32 * 4)));
-            bp = (delegate*<void>*)_encode_pointer(p.ToPointer());
+            __onexitbegin_m = (delegate*<void>*)_encode_pointer(p.ToPointer());
 
-            bq = bp;
-            bo = 32;
+            __onexitend_m = __onexitbegin_m;
+            __exit_list_size_m = 32;
             return 1;
         }
         return 0;
@@ -491,7 +491,7 @@ internal partial class Module1
     [DebuggerStepThrough()]
     unsafe internal static Int32 _initatexit_app_domain()
     {
-        if (ee() == true)
+        if (__alloc_global_lock() == true)
         {
             IntPtr p = Marshal.AllocHGlobal(((Int32)(32 * 4)));
             __onexitbegin_app_domain = (delegate*<void>*)_encode_pointer(p.ToPointer());
@@ -503,15 +503,15 @@ internal partial class Module1
     }
 
     [DebuggerStepThrough()]
-    internal static ModuleHandle eg()
+    internal static ModuleHandle ThisModuleHandle()
     {
-        return typeof(b.ThisModule).Module.ModuleHandle;
+        return typeof(CrtImplementationDetails.ThisModule).Module.ModuleHandle;
     }
 
     [DebuggerStepThrough()]
-    unsafe internal static delegate*<void*> eh(delegate*<void*> methodToken)
+    unsafe internal static delegate*<void*> ResolveMethod(delegate*<void*> methodToken)
     {
-        RuntimeMethodHandle methodHandle = eg().ResolveMethodHandle((int)(void*)methodToken);
+        RuntimeMethodHandle methodHandle = ThisModuleHandle().ResolveMethodHandle((int)(void*)methodToken);
         IntPtr functionPointer = methodHandle.GetFunctionPointer();
         return (delegate*<void*>)functionPointer.ToPointer();
     }
