@@ -267,7 +267,7 @@ internal partial class Module1
     {
         if (initialized != 0 && Interlocked.Exchange(ref uninitialized, 1) == 0)
         {
-            System.Boolean currentThreadIsLast = Interlocked.Decrement(ref domainCount) == 0;
+            bool currentThreadIsLast = Interlocked.Decrement(ref domainCount) == 0;
 
             _app_exit_callback();
 
@@ -282,8 +282,7 @@ internal partial class Module1
     {
         try
         {
-            Boolean currentThreadIsLast;
-            currentThreadIsLast = (Interlocked.Decrement(ref domainCount) == 0);
+            bool currentThreadIsLast = Interlocked.Decrement(ref domainCount) == 0;
 
             UninitializeAppDomain();
 
@@ -377,8 +376,7 @@ internal partial class Module1
     {
         if (lockHandle != null)
         {
-            IntPtr hHnd = new System.IntPtr(lockHandle);
-            return (ValueType)(System.Runtime.InteropServices.GCHandle.FromIntPtr(hHnd));
+            return GCHandle.FromIntPtr(new IntPtr(lockHandle));
         }
         return null;
     }
@@ -476,9 +474,9 @@ internal partial class Module1
     [DebuggerStepThrough()]
     unsafe internal static Int32 _initatexit_m()
     {
-        if (__alloc_global_lock() == true)
+        if (__alloc_global_lock())
         {
-            IntPtr p = Marshal.AllocHGlobal(((Int32)(32 * 4)));
+            IntPtr p = Marshal.AllocHGlobal(32 * 4);
             __onexitbegin_m = (delegate*<void>*)_encode_pointer(p.ToPointer());
 
             __onexitend_m = __onexitbegin_m;
@@ -491,9 +489,9 @@ internal partial class Module1
     [DebuggerStepThrough()]
     unsafe internal static Int32 _initatexit_app_domain()
     {
-        if (__alloc_global_lock() == true)
+        if (__alloc_global_lock())
         {
-            IntPtr p = Marshal.AllocHGlobal(((Int32)(32 * 4)));
+            IntPtr p = Marshal.AllocHGlobal(32 * 4);
             __onexitbegin_app_domain = (delegate*<void>*)_encode_pointer(p.ToPointer());
 
             __onexitend_app_domain = __onexitbegin_app_domain;
@@ -518,26 +516,24 @@ internal partial class Module1
 
     unsafe internal static ushort ReadBit(CJpeg* t)
     {
-        ushort result;
         while (((int*)((nint)t + 20))[0] == 0)
         {
             bitBuffer = ReadByte(t);
             ((int*)((nint)t + 20))[0] = 8;
             if (bitBuffer == 255)
             {
-                byte stuffed = ReadByte(t);
+                ReadByte(t); // the 0x00 stuffed after 0xFF
             }
         }
         ushort bit = (ushort)(bitBuffer >> 7);
         ((int*)((nint)t + 20))[0] = ((int*)((nint)t + 20))[0] - 1;
         bitBuffer = (byte)(bitBuffer << 1);
-        result = bit;
-        return result;
+        return bit;
     }
 
     unsafe internal static byte ReadByte(CJpeg* t)
     {
-        byte value = ((byte*)((void*)((int*)((nint)t + 0))[0]))[((int*)((nint)t + 4))[0]];
+        byte value = ((byte*)((int*)((nint)t + 0))[0])[((int*)((nint)t + 4))[0]];
         ((int*)((nint)t + 4))[0] = ((int*)((nint)t + 4))[0] + 1;
         return value;
     }
@@ -569,11 +565,10 @@ internal partial class Module1
         while (count != SSSS)
         {
             count = (byte)(count + 1);
-            result = (ushort)((int)result << 1);
-            result = (ushort)((int)result + (int)ReadBit(t));
+            result = (ushort)(result << 1);
+            result = (ushort)(result + ReadBit(t));
         }
-        ushort value = result;
-        return value;
+        return result;
     }
 
     unsafe internal static short Extend(CJpeg* t, ushort V, byte T)
@@ -581,14 +576,13 @@ internal partial class Module1
         ushort threshold = (ushort)(1 << T - 1);
         if (V < threshold)
         {
-            threshold = (ushort)(4294967295u << T);
+            threshold = (ushort)(uint.MaxValue << T);
 
             threshold = (ushort)(threshold + 1);
 
             V = (ushort)((uint)V + threshold);
         }
-        short signedValue = (short)V;
-        return signedValue;
+        return (short)V;
     }
 
     unsafe internal static void DecodeDC(CJpeg* t, Int32 Th)
@@ -603,11 +597,9 @@ internal partial class Module1
         memset((void*)((nint)t + 4538), 0, 126u);
         while (true)
         {
-            byte run;
             byte symbol = DecodeHuffman(t, Th);
             byte size = (byte)(symbol % 16);
-            byte high = (byte)(symbol >> 4);
-            run = high;
+            byte run = (byte)(symbol >> 4);
             if (size == 0)
             {
                 if (run != 15)
@@ -647,7 +639,7 @@ internal partial class Module1
         for (int i = 0; i < 64; i++)
         {
             coef[0] = (short)(coef[0] * ((byte*)((nint)t + 56 + (((byte*)((nint)t + 4678))[N] * 64 + i)))[0]);
-            coef = (short*)((uint)coef + 2);
+            coef++;
         }
         Unzigzag(t);
         InverseDct(t);
@@ -663,7 +655,7 @@ internal partial class Module1
             {
                 coef[0] = 255;
             }
-            coef = (short*)((uint)coef + 2);
+            coef++;
         }
     }
 
@@ -717,14 +709,12 @@ internal partial class Module1
 
     unsafe internal static Int32 GetWidth(CJpeg* t)
     {
-        int result = ((ushort*)((nint)t + 4666))[0];
-        return result;
+        return ((ushort*)((nint)t + 4666))[0];
     }
 
     unsafe internal static Int32 GetHeight(CJpeg* t)
     {
-        int result = ((ushort*)((nint)t + 4664))[0];
-        return result;
+        return ((ushort*)((nint)t + 4664))[0];
     }
 
     unsafe internal static void ConvertToBgr(CJpeg* t)
@@ -734,7 +724,7 @@ internal partial class Module1
         byte* copy;
         int pixelBytes = GetWidth(t) * GetHeight(t) * ((byte*)((nint)t + 4682))[0];
         int stride = (((int*)((nint)t + 8))[0] * 3 + 3) / 4 * 4;
-        dst = (byte*)((void*)((int*)((nint)t + 44))[0]);
+        dst = (byte*)((int*)((nint)t + 44))[0];
         copy = (byte*)@new((UInt32)pixelBytes);
         src = copy;
         memcpy(src, dst, (uint)pixelBytes);
@@ -749,13 +739,13 @@ internal partial class Module1
                 float red;
                 float blue;
                 float luma = src[0];
-                src = (byte*)((uint)src + 1);
+                src++;
                 if (((byte*)((nint)t + 4682))[0] == 3)
                 {
                     cb = src[0];
-                    src = (byte*)((uint)src + 1);
+                    src++;
                     cr = src[0];
-                    src = (byte*)((uint)src + 1);
+                    src++;
                     red = (float)(luma + 1.4019999504089355 * (cr - 128.0));
                     green = (float)((luma - 0.34413999319076538 * (cb - 128.0)) - 0.71413999795913696 * (cr - 128.0));
                     blue = (float)(luma + 1.7719999551773071 * (cb - 128.0));
@@ -783,29 +773,15 @@ internal partial class Module1
                     {
                         blue = 0f;
                     }
-                    uint value = (uint)blue;
-                    *((sbyte*)dst) = (sbyte)(value & 0xff);
-                    dst = (byte*)((uint)dst + 1);
-                    value = (uint)green;
-                    *((sbyte*)dst) = (sbyte)(value & 0xff);
-                    dst = (byte*)((uint)dst + 1);
-                    value = (uint)red;
-                    *((sbyte*)dst) = (sbyte)(value & 0xff);
-                    dst = (byte*)((uint)dst + 1);
+                    *dst++ = (byte)blue;
+                    *dst++ = (byte)green;
+                    *dst++ = (byte)red;
                 }
                 else if (((byte*)((nint)t + 4682))[0] == 1)
                 {
-                    uint gray = (uint)luma;
-                    *((sbyte*)dst) = (sbyte)(gray & 0xff);
-                    dst = (byte*)((uint)dst + 1);
-
-                    gray = (uint)luma;
-                    *((sbyte*)dst) = (sbyte)(gray & 0xff);
-                    dst = (byte*)((uint)dst + 1);
-
-                    gray = (uint)luma;
-                    *((sbyte*)dst) = (sbyte)(gray & 0xff);
-                    dst = (byte*)((uint)dst + 1);
+                    *dst++ = (byte)luma;
+                    *dst++ = (byte)luma;
+                    *dst++ = (byte)luma;
                 }
             }
             row++;
@@ -849,8 +825,7 @@ internal partial class Module1
             V = (short)(V >> 1);
             result = (byte)(result + 1);
         }
-        byte bits = result;
-        return bits;
+        return result;
     }
 
     unsafe internal static void EncodeImage(CJpeg* t, Int32 bWidth, Int32 bHeight, Int32 fmt)
@@ -940,7 +915,7 @@ internal partial class Module1
         ((int*)((nint)t + 20))[0] = ((int*)((nint)t + 20))[0] + 1;
         if (((int*)((nint)t + 20))[0] == 8)
         {
-            byte* stream = (byte*)((void*)((int*)((nint)t + 0))[0]);
+            byte* stream = (byte*)((int*)((nint)t + 0))[0];
             stream[((int*)((nint)t + 4))[0]++] = bitBuffer;
             if (bitBuffer == 255)
             {
