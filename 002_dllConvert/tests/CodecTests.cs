@@ -7,8 +7,8 @@ public unsafe class CodecTests
     // A zeroed CJpeg from the module's own operator new, as the loader would get it.
     static CJpeg* NewJpeg()
     {
-        var t = (CJpeg*)Module1.@new(4704);
-        Module1.memset(t, 0, 4704);
+        var t = (CJpeg*)Module1.@new((uint)sizeof(CJpeg));
+        Module1.memset(t, 0, (uint)sizeof(CJpeg));
         return t;
     }
 
