@@ -267,11 +267,11 @@ internal partial class Module1
     {
         if (initialized != 0 && Interlocked.Exchange(ref uninitialized, 1) == 0)
         {
-            bool currentThreadIsLast = Interlocked.Decrement(ref domainCount) == 0;
+            bool lastDomain = Interlocked.Decrement(ref domainCount) == 0;
 
             _app_exit_callback();
 
-            if (currentThreadIsLast)
+            if (lastDomain)
                 UninitializeDefaultDomain();
         }
     }
@@ -282,11 +282,11 @@ internal partial class Module1
     {
         try
         {
-            bool currentThreadIsLast = Interlocked.Decrement(ref domainCount) == 0;
+            bool lastDomain = Interlocked.Decrement(ref domainCount) == 0;
 
             UninitializeAppDomain();
 
-            if (currentThreadIsLast)
+            if (lastDomain)
                 UninitializeDefaultDomain();
         }
         catch (Exception e)
