@@ -538,9 +538,15 @@ internal partial class Module1
         return value;
     }
 
+    // Huffman table Th (class in the high nibble, id in the low bits): 16 counts, then the symbols.
+    unsafe internal static byte* HuffmanTable(CJpeg* t, Int32 Th)
+    {
+        return (byte*)((nint)t + 312 + ((Th >> 4) * 4 + (Th & 3)) * 272);
+    }
+
     unsafe internal static byte DecodeHuffman(CJpeg* t, Int32 Th)
     {
-        byte* table = (byte*)((nint)t + 312 + ((Th >> 4) * 4 + (Th & 3)) * 272);
+        byte* table = HuffmanTable(t, Th);
         int code = 0;
         int first = 0;
         int index = 0;
@@ -928,7 +934,7 @@ internal partial class Module1
     // Writes the code of symbol in Huffman table Th.
     unsafe internal static void WriteHuffman(CJpeg* t, Int32 Th, byte symbol)
     {
-        byte* table = (byte*)((nint)t + 312 + ((Th >> 4) * 4 + (Th & 3)) * 272);
+        byte* table = HuffmanTable(t, Th);
         int code = 0;
         int index = 0;
         for (int length = 1; length <= 16; length++)
